@@ -1,0 +1,151 @@
+Option Strict On
+Option Explicit On
+
+Partial Public Class AesCipher
+    Implements IDisposable
+
+    Enum KeySize
+        Bits128
+        Bits192
+        Bits256
+    End Enum
+
+    Private _wordCount As Integer
+    Private _keyLength As Integer
+    Private _roundCount As Integer
+    Private _keyBytes() As Byte
+    Private _multiplyTable(,) As Byte
+    Private _expandedKey(,) As Byte
+    Private _roundKeys(,) As Byte
+    Private _state(,) As Byte
+
+    Private Sub MixColumns()
+        Dim temp(3, 3) As Byte
+
+        ' Every output byte of a column reads all four original bytes, so the state is copied
+        ' first. Updating in place would feed changed values into later rows.
+        For i As Integer = 0 To 3
+            For j As Integer = 0 To 3
+                temp(i, j) = _state(i, j)
+            Next
+        Next
+
+        ' The coefficients 14, 11, 13 and 9, rotated one place per row, are the inverse AES column
+        ' mix over GF(2^8).
+        For j As Integer = 0 To 3
+            _state(0, j) = CType(MultiplyByFourteen(temp(0, j)) Xor MultiplyByEleven(temp(1, j)) Xor MultiplyByThirteen(temp(2, j)) Xor MultiplyByNine(temp(3, j)), Byte)
+            _state(1, j) = CType(MultiplyByNine(temp(0, j)) Xor MultiplyByFourteen(temp(1, j)) Xor MultiplyByEleven(temp(2, j)) Xor MultiplyByThirteen(temp(3, j)), Byte)
+            _state(2, j) = CType(MultiplyByThirteen(temp(0, j)) Xor MultiplyByNine(temp(1, j)) Xor MultiplyByFourteen(temp(2, j)) Xor MultiplyByEleven(temp(3, j)), Byte)
+            _state(3, j) = CType(MultiplyByEleven(temp(0, j)) Xor MultiplyByThirteen(temp(1, j)) Xor MultiplyByNine(temp(2, j)) Xor MultiplyByFourteen(temp(3, j)), Byte)
+        Next
+    End Sub
+
+    Private Shared Function Identity(ByVal value As Byte) As Byte
+        Return CType(value, Byte)
+    End Function
+
+    ''' <summary>
+    ''' Doubles in GF(2^8); a carry out of the top bit is reduced with &amp;H1B. Example: &amp;H57
+    ''' gives &amp;HAE, and &amp;HAE gives &amp;H47.
+    ''' </summary>
+    Private Shared Function XTime(ByVal value As Byte) As Byte
+        'RIGHT "SHIFT" ES EQUIVALENTE A DIVIDIR POR 2
+        'LEFT SHIFT ES MULTIPLICAR POR 2
+        If value < &H80 Then
+            Return CType(value << 1, Byte)
+        Else
+            Return CType(((value << 1) Xor &H1B), Byte)
+        End If
+
+    End Function
+
+    Private Shared Function MultiplyByThree(ByVal value As Byte) As Byte
+        Return CType(XTime(value) Xor value, Byte)
+    End Function
+
+    ''' <summary>
+    ''' Nine is 8x Xor x; eleven, thirteen and fourteen below add 2x and 4x the same way.
+    ''' </summary>
+    Private Shared Function MultiplyByNine(ByVal value As Byte) As Byte
+        Return CType(XTime(XTime(XTime(value))) Xor value, Byte)
+    End Function
+
+    Private Shared Function MultiplyByEleven(ByVal value As Byte) As Byte
+        Return CType(XTime(XTime(XTime(value))) Xor XTime(value) Xor value, Byte)
+    End Function
+
+    Private Shared Function MultiplyByThirteen(ByVal value As Byte) As Byte
+        Return CType(XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor value, Byte)
+    End Function
+
+    Private Shared Function MultiplyByFourteen(ByVal value As Byte) As Byte
+        Return CType((XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor XTime(value)), Byte)
+    End Function
+
+    Private Sub ExpandKey()
+        ReDim _expandedKey(CType(_wordCount * (_roundCount + 1) - 1, Integer), CType(3, Integer))
+
+        ' _keyBytes must hold at least 4 * _keyLength bytes, since each word takes four
+        ' consecutive bytes.
+        For i As Integer = 0 To CType((_keyLength - 1), Integer)
+            _expandedKey(i, 0) = Me._keyBytes(4 * i)
+            _expandedKey(i, 1) = Me._keyBytes(4 * i + 1)
+            _expandedKey(i, 2) = Me._keyBytes(4 * i + 2)
+            _expandedKey(i, 3) = Me._keyBytes(4 * i + 3)
+        Next
+
+
+        Dim temp(3) As Byte
+        ' Each new word is the word _keyLength places back, Xor temp.
+        For i As Integer = _keyLength To CType(_wordCount * (_roundCount + 1) - 1, Integer)
+            temp(0) = _expandedKey(i - 1, 0)
+            temp(1) = _expandedKey(i - 1, 1)
+            temp(2) = _expandedKey(i - 1, 2)
+            temp(3) = _expandedKey(i - 1, 3)
+
+            If (i Mod _keyLength = 0) Then
+                temp = Me.SubstituteWord(Me.CopyWord(temp))
+                ' i is a multiple of _keyLength here, so the division is exact before the
+                ' conversion.
+                temp(0) = CType(temp(0) Xor _roundKeys(CType(i / _keyLength, Integer), 0), Byte)
+                temp(1) = CType(temp(1) Xor _roundKeys(CType(i / _keyLength, Integer), 1), Byte)
+                temp(2) = CType(temp(2) Xor _roundKeys(CType(i / _keyLength, Integer), 2), Byte)
+                temp(3) = CType(temp(3) Xor _roundKeys(CType(i / _keyLength, Integer), 3), Byte)
+
+            ElseIf _keyLength > 6 AndAlso i Mod _keyLength = 4 Then
+                temp = Me.SubstituteWord(temp)
+            End If
+
+            _expandedKey(i, 0) = CType(_expandedKey(i - _keyLength, 0) Xor temp(0), Byte)
+            _expandedKey(i, 1) = CType(_expandedKey(i - _keyLength, 1) Xor temp(1), Byte)
+            _expandedKey(i, 2) = CType(_expandedKey(i - _keyLength, 2) Xor temp(2), Byte)
+            _expandedKey(i, 3) = CType(_expandedKey(i - _keyLength, 3) Xor temp(3), Byte)
+        Next
+    End Sub
+
+    Private Function SubstituteWord(ByVal word As Byte()) As Byte()
+        Dim returnstate(CType(3, Integer)) As Byte
+        ' The high nibble picks the row and the low nibble the column, so _multiplyTable needs at
+        ' least 16 by 16 entries.
+        returnstate(0) = _multiplyTable(word(0) >> 4, word(0) And &HF)
+        returnstate(1) = _multiplyTable(word(1) >> 4, word(1) And &HF)
+        returnstate(2) = _multiplyTable(word(2) >> 4, word(2) And &HF)
+        returnstate(3) = _multiplyTable(word(3) >> 4, word(3) And &HF)
+        Return returnstate
+    End Function
+
+
+    ''' <summary>
+    ''' Returns a new array, so the caller's word is left unchanged.
+    ''' </summary>
+    Private Function CopyWord(ByVal word As Byte()) As Byte()
+        Dim returnstate(CType(3, Integer)) As Byte
+        returnstate(0) = CType(word(0), Byte)
+        returnstate(1) = CType(word(1), Byte)
+        returnstate(2) = CType(word(2), Byte)
+        returnstate(3) = CType(word(3), Byte)
+        Return returnstate
+    End Function
+
+
+End Class
