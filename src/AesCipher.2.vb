@@ -19,6 +19,34 @@ Partial Public Class AesCipher
     Private _roundKeys(,) As Byte
     Private _state(,) As Byte
 
+    ''' <summary>
+    ''' Starts a cipher of four-word blocks. A key of 4, 6 or 8 words (Bits128, Bits192, Bits256)
+    ''' takes 10, 12 or 14 rounds; keyBytes must hold at least 4 bytes a word.
+    ''' </summary>
+    Public Sub New(ByVal keySize As KeySize, ByVal keyBytes As Byte())
+        _wordCount = 4
+        _keyLength = 4 + 2 * CInt(keySize)
+        _roundCount = _keyLength + 6
+        _keyBytes = CType(keyBytes.Clone(), Byte())
+        InitializeLookupTable()
+
+        ' Row n of the round constants holds x^(n-1) in GF(2^8) in its first byte.
+        ReDim _roundKeys(10, 3)
+        _roundKeys(1, 0) = 1
+        For n As Integer = 2 To 10
+            _roundKeys(n, 0) = XTime(_roundKeys(n - 1, 0))
+        Next
+        ExpandKey()
+    End Sub
+
+    ''' <summary>
+    ''' Overwrites the key bytes and the expanded key with zeros.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Array.Clear(_keyBytes)
+        Array.Clear(_expandedKey)
+    End Sub
+
     Private Sub MixColumns()
         Dim temp(3, 3) As Byte
 
@@ -136,14 +164,15 @@ Partial Public Class AesCipher
 
 
     ''' <summary>
-    ''' Returns a new array, so the caller's word is left unchanged.
+    ''' Returns the word rotated one byte left ([a0, a1, a2, a3] becomes [a1, a2, a3, a0]) in a new
+    ''' array, so the caller's word is left unchanged.
     ''' </summary>
     Private Function CopyWord(ByVal word As Byte()) As Byte()
         Dim returnstate(CType(3, Integer)) As Byte
-        returnstate(0) = CType(word(0), Byte)
-        returnstate(1) = CType(word(1), Byte)
-        returnstate(2) = CType(word(2), Byte)
-        returnstate(3) = CType(word(3), Byte)
+        returnstate(0) = CType(word(1), Byte)
+        returnstate(1) = CType(word(2), Byte)
+        returnstate(2) = CType(word(3), Byte)
+        returnstate(3) = CType(word(0), Byte)
         Return returnstate
     End Function
 
