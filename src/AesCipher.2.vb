@@ -18,6 +18,7 @@ Partial Public Class AesCipher
     Private _expandedKey(,) As Byte
     Private _roundKeys(,) As Byte
     Private _state(,) As Byte
+    Private _inverseTable(,) As Byte
 
     ''' <summary>
     ''' Starts a cipher of four-word blocks. A key of 4, 6 or 8 words (Bits128, Bits192, Bits256)
@@ -29,6 +30,13 @@ Partial Public Class AesCipher
         _roundCount = _keyLength + 6
         _keyBytes = CType(keyBytes.Clone(), Byte())
         InitializeLookupTable()
+
+        ' Where the S-box maps x to v, the inverse S-box maps v back to x.
+        ReDim _inverseTable(15, 15)
+        For x As Integer = 0 To 255
+            Dim v As Byte = _multiplyTable(x >> 4, x And &HF)
+            _inverseTable(v >> 4, v And &HF) = CByte(x)
+        Next
 
         ' Row n of the round constants holds x^(n-1) in GF(2^8) in its first byte.
         ReDim _roundKeys(10, 3)
@@ -45,6 +53,110 @@ Partial Public Class AesCipher
     Public Sub Dispose() Implements IDisposable.Dispose
         Array.Clear(_keyBytes)
         Array.Clear(_expandedKey)
+    End Sub
+
+    ''' <summary>
+    ''' Encrypts one 16-byte block (FIPS-197 Cipher) into a new 16-byte array.
+    ''' </summary>
+    Public Function Encrypt(ByVal input As Byte()) As Byte()
+        LoadState(input)
+        AddRoundKey(0)
+        For round As Integer = 1 To _roundCount - 1
+            SubstituteState(_multiplyTable)
+            ShiftRows(1)
+            ForwardMixColumns()
+            AddRoundKey(round)
+        Next
+        SubstituteState(_multiplyTable)
+        ShiftRows(1)
+        AddRoundKey(_roundCount)
+        Return ReadState()
+    End Function
+
+    ''' <summary>
+    ''' Decrypts one 16-byte block (FIPS-197 InvCipher) into a new 16-byte array.
+    ''' </summary>
+    Public Function Decrypt(ByVal input As Byte()) As Byte()
+        LoadState(input)
+        AddRoundKey(_roundCount)
+        For round As Integer = _roundCount - 1 To 1 Step -1
+            ShiftRows(3)
+            SubstituteState(_inverseTable)
+            AddRoundKey(round)
+            MixColumns()
+        Next
+        ShiftRows(3)
+        SubstituteState(_inverseTable)
+        AddRoundKey(0)
+        Return ReadState()
+    End Function
+
+    ''' <summary>
+    ''' Fills the state column by column: byte r + 4c of the block is row r, column c.
+    ''' </summary>
+    Private Sub LoadState(ByVal input As Byte())
+        ReDim _state(3, 3)
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                _state(r, c) = input(r + 4 * c)
+            Next
+        Next
+    End Sub
+
+    Private Function ReadState() As Byte()
+        Dim output(15) As Byte
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                output(r + 4 * c) = _state(r, c)
+            Next
+        Next
+        Return output
+    End Function
+
+    Private Sub AddRoundKey(ByVal round As Integer)
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                _state(r, c) = _state(r, c) Xor _expandedKey(round * _wordCount + c, r)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Looks every state byte up in table, the high nibble picking the row and the low nibble the
+    ''' column, as SubstituteWord does.
+    ''' </summary>
+    Private Sub SubstituteState(ByVal table As Byte(,))
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                _state(r, c) = table(_state(r, c) >> 4, _state(r, c) And &HF)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Moves row r of the state r * places columns left: places 1 is ShiftRows, and places 3, one
+    ''' column right, is its inverse.
+    ''' </summary>
+    Private Sub ShiftRows(ByVal places As Integer)
+        Dim temp As Byte(,) = CType(_state.Clone(), Byte(,))
+        For r As Integer = 1 To 3
+            For c As Integer = 0 To 3
+                _state(r, c) = temp(r, (c + r * places) Mod 4)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The forward AES column mix: the coefficients 2, 3, 1 and 1, rotated one place per row.
+    ''' </summary>
+    Private Sub ForwardMixColumns()
+        Dim temp As Byte(,) = CType(_state.Clone(), Byte(,))
+        For j As Integer = 0 To 3
+            _state(0, j) = CType(XTime(temp(0, j)) Xor MultiplyByThree(temp(1, j)) Xor Identity(temp(2, j)) Xor Identity(temp(3, j)), Byte)
+            _state(1, j) = CType(Identity(temp(0, j)) Xor XTime(temp(1, j)) Xor MultiplyByThree(temp(2, j)) Xor Identity(temp(3, j)), Byte)
+            _state(2, j) = CType(Identity(temp(0, j)) Xor Identity(temp(1, j)) Xor XTime(temp(2, j)) Xor MultiplyByThree(temp(3, j)), Byte)
+            _state(3, j) = CType(MultiplyByThree(temp(0, j)) Xor Identity(temp(1, j)) Xor Identity(temp(2, j)) Xor XTime(temp(3, j)), Byte)
+        Next
     End Sub
 
     Private Sub MixColumns()
