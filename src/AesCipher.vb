@@ -1,295 +1,292 @@
-Imports App.Codec
+Option Strict On
+Option Explicit On
 
 Partial Public Class AesCipher
     Implements IDisposable
 
+    Enum KeySize
+        Bits128
+        Bits192
+        Bits256
+    End Enum
+
+    Private _wordCount As Integer
+    Private _keyLength As Integer
+    Private _roundCount As Integer
+    Private _keyBytes() As Byte
+    Private _multiplyTable(,) As Byte
+    Private _expandedKey(,) As Byte
+    Private _roundKeys(,) As Byte
+    Private _state(,) As Byte
+    Private _inverseTable(,) As Byte
 
     ''' <summary>
-    ''' Builds a two-dimensional Byte table and stores it in _multiplyTable. Nothing here is computed:
-    ''' every dimension, row, column and cell value is a ConstantPool lookup, and all keys fall
-    ''' between 4668 and 7744. To change the table's size or contents, change those pool entries
-    ''' rather than the code. A pool value outside 0 to 255 makes CByte throw OverflowException, and
-    ''' a row or column outside the bounds throws IndexOutOfRangeException. Either one ends the
-    ''' method before _multiplyTable is assigned.
+    ''' Starts a cipher of four-word blocks. A key of 4, 6 or 8 words (Bits128, Bits192, Bits256)
+    ''' takes 10, 12 or 14 rounds; keyBytes must hold at least 4 bytes a word.
     ''' </summary>
-    Private Sub InitializeLookupTable()
-        ' VB array bounds are upper indices, not lengths, so each dimension is the pool value
-        ' minus one. Pool values of 16 and 16 give bounds of 15 and 15, which is a 16-by-16 table
-        ' of 256 cells. A pool value of 0 gives an empty dimension, and then the first write below
-        ' throws. A new Byte array starts with every cell at 0, so any cell no write reaches stays
-        ' 0.
-        Dim table As Byte(,) = New Byte(ConstantPool.GetValue(4668) - 1, ConstantPool.GetValue(4672) - 1) {}
-        ' Each write uses three pool keys 4 apart: row, then column, then value. Here those are
-        ' 4676, 4680 and 4684. The next write starts at 4688, so each line begins 12 keys after
-        ' the previous one. The keys are literals, so moving, removing or adding a line leaves the
-        ' other lines' keys unchanged. A key typed out of step, though, reads the row, column or
-        ' value meant for a neighbouring write.
-        table(ConstantPool.GetValue(4676), ConstantPool.GetValue(4680)) = CByte(ConstantPool.GetValue(4684))
-        ' The writes are independent and can run in any order, unless two of them land on the same
-        ' row and column. In that case the later line wins.
-        table(ConstantPool.GetValue(4688), ConstantPool.GetValue(4692)) = CByte(ConstantPool.GetValue(4696))
-        table(ConstantPool.GetValue(4700), ConstantPool.GetValue(4704)) = CByte(ConstantPool.GetValue(4708))
-        table(ConstantPool.GetValue(4712), ConstantPool.GetValue(4716)) = CByte(ConstantPool.GetValue(4720))
-        table(ConstantPool.GetValue(4724), ConstantPool.GetValue(4728)) = CByte(ConstantPool.GetValue(4732))
-        table(ConstantPool.GetValue(4736), ConstantPool.GetValue(4740)) = CByte(ConstantPool.GetValue(4744))
-        table(ConstantPool.GetValue(4748), ConstantPool.GetValue(4752)) = CByte(ConstantPool.GetValue(4756))
-        table(ConstantPool.GetValue(4760), ConstantPool.GetValue(4764)) = CByte(ConstantPool.GetValue(4768))
-        table(ConstantPool.GetValue(4772), ConstantPool.GetValue(4776)) = CByte(ConstantPool.GetValue(4780))
-        table(ConstantPool.GetValue(4784), ConstantPool.GetValue(4788)) = CByte(ConstantPool.GetValue(4792))
-        table(ConstantPool.GetValue(4796), ConstantPool.GetValue(4800)) = CByte(ConstantPool.GetValue(4804))
-        table(ConstantPool.GetValue(4808), ConstantPool.GetValue(4812)) = CByte(ConstantPool.GetValue(4816))
-        table(ConstantPool.GetValue(4820), ConstantPool.GetValue(4824)) = CByte(ConstantPool.GetValue(4828))
-        table(ConstantPool.GetValue(4832), ConstantPool.GetValue(4836)) = CByte(ConstantPool.GetValue(4840))
-        table(ConstantPool.GetValue(4844), ConstantPool.GetValue(4848)) = CByte(ConstantPool.GetValue(4852))
-        table(ConstantPool.GetValue(4856), ConstantPool.GetValue(4860)) = CByte(ConstantPool.GetValue(4864))
-        table(ConstantPool.GetValue(4868), ConstantPool.GetValue(4872)) = CByte(ConstantPool.GetValue(4876))
-        table(ConstantPool.GetValue(4880), ConstantPool.GetValue(4884)) = CByte(ConstantPool.GetValue(4888))
-        table(ConstantPool.GetValue(4892), ConstantPool.GetValue(4896)) = CByte(ConstantPool.GetValue(4900))
-        table(ConstantPool.GetValue(4904), ConstantPool.GetValue(4908)) = CByte(ConstantPool.GetValue(4912))
-        table(ConstantPool.GetValue(4916), ConstantPool.GetValue(4920)) = CByte(ConstantPool.GetValue(4924))
-        table(ConstantPool.GetValue(4928), ConstantPool.GetValue(4932)) = CByte(ConstantPool.GetValue(4936))
-        table(ConstantPool.GetValue(4940), ConstantPool.GetValue(4944)) = CByte(ConstantPool.GetValue(4948))
-        table(ConstantPool.GetValue(4952), ConstantPool.GetValue(4956)) = CByte(ConstantPool.GetValue(4960))
-        table(ConstantPool.GetValue(4964), ConstantPool.GetValue(4968)) = CByte(ConstantPool.GetValue(4972))
-        table(ConstantPool.GetValue(4976), ConstantPool.GetValue(4980)) = CByte(ConstantPool.GetValue(4984))
-        table(ConstantPool.GetValue(4988), ConstantPool.GetValue(4992)) = CByte(ConstantPool.GetValue(4996))
-        table(ConstantPool.GetValue(5000), ConstantPool.GetValue(5004)) = CByte(ConstantPool.GetValue(5008))
-        table(ConstantPool.GetValue(5012), ConstantPool.GetValue(5016)) = CByte(ConstantPool.GetValue(5020))
-        table(ConstantPool.GetValue(5024), ConstantPool.GetValue(5028)) = CByte(ConstantPool.GetValue(5032))
-        table(ConstantPool.GetValue(5036), ConstantPool.GetValue(5040)) = CByte(ConstantPool.GetValue(5044))
-        table(ConstantPool.GetValue(5048), ConstantPool.GetValue(5052)) = CByte(ConstantPool.GetValue(5056))
-        table(ConstantPool.GetValue(5060), ConstantPool.GetValue(5064)) = CByte(ConstantPool.GetValue(5068))
-        table(ConstantPool.GetValue(5072), ConstantPool.GetValue(5076)) = CByte(ConstantPool.GetValue(5080))
-        table(ConstantPool.GetValue(5084), ConstantPool.GetValue(5088)) = CByte(ConstantPool.GetValue(5092))
-        table(ConstantPool.GetValue(5096), ConstantPool.GetValue(5100)) = CByte(ConstantPool.GetValue(5104))
-        table(ConstantPool.GetValue(5108), ConstantPool.GetValue(5112)) = CByte(ConstantPool.GetValue(5116))
-        table(ConstantPool.GetValue(5120), ConstantPool.GetValue(5124)) = CByte(ConstantPool.GetValue(5128))
-        table(ConstantPool.GetValue(5132), ConstantPool.GetValue(5136)) = CByte(ConstantPool.GetValue(5140))
-        table(ConstantPool.GetValue(5144), ConstantPool.GetValue(5148)) = CByte(ConstantPool.GetValue(5152))
-        table(ConstantPool.GetValue(5156), ConstantPool.GetValue(5160)) = CByte(ConstantPool.GetValue(5164))
-        table(ConstantPool.GetValue(5168), ConstantPool.GetValue(5172)) = CByte(ConstantPool.GetValue(5176))
-        table(ConstantPool.GetValue(5180), ConstantPool.GetValue(5184)) = CByte(ConstantPool.GetValue(5188))
-        table(ConstantPool.GetValue(5192), ConstantPool.GetValue(5196)) = CByte(ConstantPool.GetValue(5200))
-        table(ConstantPool.GetValue(5204), ConstantPool.GetValue(5208)) = CByte(ConstantPool.GetValue(5212))
-        table(ConstantPool.GetValue(5216), ConstantPool.GetValue(5220)) = CByte(ConstantPool.GetValue(5224))
-        table(ConstantPool.GetValue(5228), ConstantPool.GetValue(5232)) = CByte(ConstantPool.GetValue(5236))
-        table(ConstantPool.GetValue(5240), ConstantPool.GetValue(5244)) = CByte(ConstantPool.GetValue(5248))
-        table(ConstantPool.GetValue(5252), ConstantPool.GetValue(5256)) = CByte(ConstantPool.GetValue(5260))
-        table(ConstantPool.GetValue(5264), ConstantPool.GetValue(5268)) = CByte(ConstantPool.GetValue(5272))
-        table(ConstantPool.GetValue(5276), ConstantPool.GetValue(5280)) = CByte(ConstantPool.GetValue(5284))
-        table(ConstantPool.GetValue(5288), ConstantPool.GetValue(5292)) = CByte(ConstantPool.GetValue(5296))
-        table(ConstantPool.GetValue(5300), ConstantPool.GetValue(5304)) = CByte(ConstantPool.GetValue(5308))
-        table(ConstantPool.GetValue(5312), ConstantPool.GetValue(5316)) = CByte(ConstantPool.GetValue(5320))
-        table(ConstantPool.GetValue(5324), ConstantPool.GetValue(5328)) = CByte(ConstantPool.GetValue(5332))
-        table(ConstantPool.GetValue(5336), ConstantPool.GetValue(5340)) = CByte(ConstantPool.GetValue(5344))
-        table(ConstantPool.GetValue(5348), ConstantPool.GetValue(5352)) = CByte(ConstantPool.GetValue(5356))
-        table(ConstantPool.GetValue(5360), ConstantPool.GetValue(5364)) = CByte(ConstantPool.GetValue(5368))
-        table(ConstantPool.GetValue(5372), ConstantPool.GetValue(5376)) = CByte(ConstantPool.GetValue(5380))
-        table(ConstantPool.GetValue(5384), ConstantPool.GetValue(5388)) = CByte(ConstantPool.GetValue(5392))
-        table(ConstantPool.GetValue(5396), ConstantPool.GetValue(5400)) = CByte(ConstantPool.GetValue(5404))
-        table(ConstantPool.GetValue(5408), ConstantPool.GetValue(5412)) = CByte(ConstantPool.GetValue(5416))
-        table(ConstantPool.GetValue(5420), ConstantPool.GetValue(5424)) = CByte(ConstantPool.GetValue(5428))
-        table(ConstantPool.GetValue(5432), ConstantPool.GetValue(5436)) = CByte(ConstantPool.GetValue(5440))
-        table(ConstantPool.GetValue(5444), ConstantPool.GetValue(5448)) = CByte(ConstantPool.GetValue(5452))
-        table(ConstantPool.GetValue(5456), ConstantPool.GetValue(5460)) = CByte(ConstantPool.GetValue(5464))
-        table(ConstantPool.GetValue(5468), ConstantPool.GetValue(5472)) = CByte(ConstantPool.GetValue(5476))
-        table(ConstantPool.GetValue(5480), ConstantPool.GetValue(5484)) = CByte(ConstantPool.GetValue(5488))
-        table(ConstantPool.GetValue(5492), ConstantPool.GetValue(5496)) = CByte(ConstantPool.GetValue(5500))
-        table(ConstantPool.GetValue(5504), ConstantPool.GetValue(5508)) = CByte(ConstantPool.GetValue(5512))
-        table(ConstantPool.GetValue(5516), ConstantPool.GetValue(5520)) = CByte(ConstantPool.GetValue(5524))
-        table(ConstantPool.GetValue(5528), ConstantPool.GetValue(5532)) = CByte(ConstantPool.GetValue(5536))
-        table(ConstantPool.GetValue(5540), ConstantPool.GetValue(5544)) = CByte(ConstantPool.GetValue(5548))
-        table(ConstantPool.GetValue(5552), ConstantPool.GetValue(5556)) = CByte(ConstantPool.GetValue(5560))
-        table(ConstantPool.GetValue(5564), ConstantPool.GetValue(5568)) = CByte(ConstantPool.GetValue(5572))
-        table(ConstantPool.GetValue(5576), ConstantPool.GetValue(5580)) = CByte(ConstantPool.GetValue(5584))
-        table(ConstantPool.GetValue(5588), ConstantPool.GetValue(5592)) = CByte(ConstantPool.GetValue(5596))
-        table(ConstantPool.GetValue(5600), ConstantPool.GetValue(5604)) = CByte(ConstantPool.GetValue(5608))
-        table(ConstantPool.GetValue(5612), ConstantPool.GetValue(5616)) = CByte(ConstantPool.GetValue(5620))
-        table(ConstantPool.GetValue(5624), ConstantPool.GetValue(5628)) = CByte(ConstantPool.GetValue(5632))
-        table(ConstantPool.GetValue(5636), ConstantPool.GetValue(5640)) = CByte(ConstantPool.GetValue(5644))
-        table(ConstantPool.GetValue(5648), ConstantPool.GetValue(5652)) = CByte(ConstantPool.GetValue(5656))
-        table(ConstantPool.GetValue(5660), ConstantPool.GetValue(5664)) = CByte(ConstantPool.GetValue(5668))
-        table(ConstantPool.GetValue(5672), ConstantPool.GetValue(5676)) = CByte(ConstantPool.GetValue(5680))
-        table(ConstantPool.GetValue(5684), ConstantPool.GetValue(5688)) = CByte(ConstantPool.GetValue(5692))
-        table(ConstantPool.GetValue(5696), ConstantPool.GetValue(5700)) = CByte(ConstantPool.GetValue(5704))
-        table(ConstantPool.GetValue(5708), ConstantPool.GetValue(5712)) = CByte(ConstantPool.GetValue(5716))
-        table(ConstantPool.GetValue(5720), ConstantPool.GetValue(5724)) = CByte(ConstantPool.GetValue(5728))
-        table(ConstantPool.GetValue(5732), ConstantPool.GetValue(5736)) = CByte(ConstantPool.GetValue(5740))
-        table(ConstantPool.GetValue(5744), ConstantPool.GetValue(5748)) = CByte(ConstantPool.GetValue(5752))
-        table(ConstantPool.GetValue(5756), ConstantPool.GetValue(5760)) = CByte(ConstantPool.GetValue(5764))
-        table(ConstantPool.GetValue(5768), ConstantPool.GetValue(5772)) = CByte(ConstantPool.GetValue(5776))
-        table(ConstantPool.GetValue(5780), ConstantPool.GetValue(5784)) = CByte(ConstantPool.GetValue(5788))
-        table(ConstantPool.GetValue(5792), ConstantPool.GetValue(5796)) = CByte(ConstantPool.GetValue(5800))
-        table(ConstantPool.GetValue(5804), ConstantPool.GetValue(5808)) = CByte(ConstantPool.GetValue(5812))
-        table(ConstantPool.GetValue(5816), ConstantPool.GetValue(5820)) = CByte(ConstantPool.GetValue(5824))
-        table(ConstantPool.GetValue(5828), ConstantPool.GetValue(5832)) = CByte(ConstantPool.GetValue(5836))
-        table(ConstantPool.GetValue(5840), ConstantPool.GetValue(5844)) = CByte(ConstantPool.GetValue(5848))
-        table(ConstantPool.GetValue(5852), ConstantPool.GetValue(5856)) = CByte(ConstantPool.GetValue(5860))
-        table(ConstantPool.GetValue(5864), ConstantPool.GetValue(5868)) = CByte(ConstantPool.GetValue(5872))
-        table(ConstantPool.GetValue(5876), ConstantPool.GetValue(5880)) = CByte(ConstantPool.GetValue(5884))
-        table(ConstantPool.GetValue(5888), ConstantPool.GetValue(5892)) = CByte(ConstantPool.GetValue(5896))
-        table(ConstantPool.GetValue(5900), ConstantPool.GetValue(5904)) = CByte(ConstantPool.GetValue(5908))
-        table(ConstantPool.GetValue(5912), ConstantPool.GetValue(5916)) = CByte(ConstantPool.GetValue(5920))
-        table(ConstantPool.GetValue(5924), ConstantPool.GetValue(5928)) = CByte(ConstantPool.GetValue(5932))
-        table(ConstantPool.GetValue(5936), ConstantPool.GetValue(5940)) = CByte(ConstantPool.GetValue(5944))
-        table(ConstantPool.GetValue(5948), ConstantPool.GetValue(5952)) = CByte(ConstantPool.GetValue(5956))
-        table(ConstantPool.GetValue(5960), ConstantPool.GetValue(5964)) = CByte(ConstantPool.GetValue(5968))
-        table(ConstantPool.GetValue(5972), ConstantPool.GetValue(5976)) = CByte(ConstantPool.GetValue(5980))
-        table(ConstantPool.GetValue(5984), ConstantPool.GetValue(5988)) = CByte(ConstantPool.GetValue(5992))
-        table(ConstantPool.GetValue(5996), ConstantPool.GetValue(6000)) = CByte(ConstantPool.GetValue(6004))
-        table(ConstantPool.GetValue(6008), ConstantPool.GetValue(6012)) = CByte(ConstantPool.GetValue(6016))
-        table(ConstantPool.GetValue(6020), ConstantPool.GetValue(6024)) = CByte(ConstantPool.GetValue(6028))
-        table(ConstantPool.GetValue(6032), ConstantPool.GetValue(6036)) = CByte(ConstantPool.GetValue(6040))
-        table(ConstantPool.GetValue(6044), ConstantPool.GetValue(6048)) = CByte(ConstantPool.GetValue(6052))
-        table(ConstantPool.GetValue(6056), ConstantPool.GetValue(6060)) = CByte(ConstantPool.GetValue(6064))
-        table(ConstantPool.GetValue(6068), ConstantPool.GetValue(6072)) = CByte(ConstantPool.GetValue(6076))
-        table(ConstantPool.GetValue(6080), ConstantPool.GetValue(6084)) = CByte(ConstantPool.GetValue(6088))
-        table(ConstantPool.GetValue(6092), ConstantPool.GetValue(6096)) = CByte(ConstantPool.GetValue(6100))
-        table(ConstantPool.GetValue(6104), ConstantPool.GetValue(6108)) = CByte(ConstantPool.GetValue(6112))
-        table(ConstantPool.GetValue(6116), ConstantPool.GetValue(6120)) = CByte(ConstantPool.GetValue(6124))
-        table(ConstantPool.GetValue(6128), ConstantPool.GetValue(6132)) = CByte(ConstantPool.GetValue(6136))
-        table(ConstantPool.GetValue(6140), ConstantPool.GetValue(6144)) = CByte(ConstantPool.GetValue(6148))
-        table(ConstantPool.GetValue(6152), ConstantPool.GetValue(6156)) = CByte(ConstantPool.GetValue(6160))
-        table(ConstantPool.GetValue(6164), ConstantPool.GetValue(6168)) = CByte(ConstantPool.GetValue(6172))
-        table(ConstantPool.GetValue(6176), ConstantPool.GetValue(6180)) = CByte(ConstantPool.GetValue(6184))
-        table(ConstantPool.GetValue(6188), ConstantPool.GetValue(6192)) = CByte(ConstantPool.GetValue(6196))
-        table(ConstantPool.GetValue(6200), ConstantPool.GetValue(6204)) = CByte(ConstantPool.GetValue(6208))
-        table(ConstantPool.GetValue(6212), ConstantPool.GetValue(6216)) = CByte(ConstantPool.GetValue(6220))
-        table(ConstantPool.GetValue(6224), ConstantPool.GetValue(6228)) = CByte(ConstantPool.GetValue(6232))
-        table(ConstantPool.GetValue(6236), ConstantPool.GetValue(6240)) = CByte(ConstantPool.GetValue(6244))
-        table(ConstantPool.GetValue(6248), ConstantPool.GetValue(6252)) = CByte(ConstantPool.GetValue(6256))
-        table(ConstantPool.GetValue(6260), ConstantPool.GetValue(6264)) = CByte(ConstantPool.GetValue(6268))
-        table(ConstantPool.GetValue(6272), ConstantPool.GetValue(6276)) = CByte(ConstantPool.GetValue(6280))
-        table(ConstantPool.GetValue(6284), ConstantPool.GetValue(6288)) = CByte(ConstantPool.GetValue(6292))
-        table(ConstantPool.GetValue(6296), ConstantPool.GetValue(6300)) = CByte(ConstantPool.GetValue(6304))
-        table(ConstantPool.GetValue(6308), ConstantPool.GetValue(6312)) = CByte(ConstantPool.GetValue(6316))
-        table(ConstantPool.GetValue(6320), ConstantPool.GetValue(6324)) = CByte(ConstantPool.GetValue(6328))
-        table(ConstantPool.GetValue(6332), ConstantPool.GetValue(6336)) = CByte(ConstantPool.GetValue(6340))
-        table(ConstantPool.GetValue(6344), ConstantPool.GetValue(6348)) = CByte(ConstantPool.GetValue(6352))
-        table(ConstantPool.GetValue(6356), ConstantPool.GetValue(6360)) = CByte(ConstantPool.GetValue(6364))
-        table(ConstantPool.GetValue(6368), ConstantPool.GetValue(6372)) = CByte(ConstantPool.GetValue(6376))
-        table(ConstantPool.GetValue(6380), ConstantPool.GetValue(6384)) = CByte(ConstantPool.GetValue(6388))
-        table(ConstantPool.GetValue(6392), ConstantPool.GetValue(6396)) = CByte(ConstantPool.GetValue(6400))
-        table(ConstantPool.GetValue(6404), ConstantPool.GetValue(6408)) = CByte(ConstantPool.GetValue(6412))
-        table(ConstantPool.GetValue(6416), ConstantPool.GetValue(6420)) = CByte(ConstantPool.GetValue(6424))
-        table(ConstantPool.GetValue(6428), ConstantPool.GetValue(6432)) = CByte(ConstantPool.GetValue(6436))
-        table(ConstantPool.GetValue(6440), ConstantPool.GetValue(6444)) = CByte(ConstantPool.GetValue(6448))
-        table(ConstantPool.GetValue(6452), ConstantPool.GetValue(6456)) = CByte(ConstantPool.GetValue(6460))
-        table(ConstantPool.GetValue(6464), ConstantPool.GetValue(6468)) = CByte(ConstantPool.GetValue(6472))
-        table(ConstantPool.GetValue(6476), ConstantPool.GetValue(6480)) = CByte(ConstantPool.GetValue(6484))
-        table(ConstantPool.GetValue(6488), ConstantPool.GetValue(6492)) = CByte(ConstantPool.GetValue(6496))
-        table(ConstantPool.GetValue(6500), ConstantPool.GetValue(6504)) = CByte(ConstantPool.GetValue(6508))
-        table(ConstantPool.GetValue(6512), ConstantPool.GetValue(6516)) = CByte(ConstantPool.GetValue(6520))
-        table(ConstantPool.GetValue(6524), ConstantPool.GetValue(6528)) = CByte(ConstantPool.GetValue(6532))
-        table(ConstantPool.GetValue(6536), ConstantPool.GetValue(6540)) = CByte(ConstantPool.GetValue(6544))
-        table(ConstantPool.GetValue(6548), ConstantPool.GetValue(6552)) = CByte(ConstantPool.GetValue(6556))
-        table(ConstantPool.GetValue(6560), ConstantPool.GetValue(6564)) = CByte(ConstantPool.GetValue(6568))
-        table(ConstantPool.GetValue(6572), ConstantPool.GetValue(6576)) = CByte(ConstantPool.GetValue(6580))
-        table(ConstantPool.GetValue(6584), ConstantPool.GetValue(6588)) = CByte(ConstantPool.GetValue(6592))
-        table(ConstantPool.GetValue(6596), ConstantPool.GetValue(6600)) = CByte(ConstantPool.GetValue(6604))
-        table(ConstantPool.GetValue(6608), ConstantPool.GetValue(6612)) = CByte(ConstantPool.GetValue(6616))
-        table(ConstantPool.GetValue(6620), ConstantPool.GetValue(6624)) = CByte(ConstantPool.GetValue(6628))
-        table(ConstantPool.GetValue(6632), ConstantPool.GetValue(6636)) = CByte(ConstantPool.GetValue(6640))
-        table(ConstantPool.GetValue(6644), ConstantPool.GetValue(6648)) = CByte(ConstantPool.GetValue(6652))
-        table(ConstantPool.GetValue(6656), ConstantPool.GetValue(6660)) = CByte(ConstantPool.GetValue(6664))
-        table(ConstantPool.GetValue(6668), ConstantPool.GetValue(6672)) = CByte(ConstantPool.GetValue(6676))
-        table(ConstantPool.GetValue(6680), ConstantPool.GetValue(6684)) = CByte(ConstantPool.GetValue(6688))
-        table(ConstantPool.GetValue(6692), ConstantPool.GetValue(6696)) = CByte(ConstantPool.GetValue(6700))
-        table(ConstantPool.GetValue(6704), ConstantPool.GetValue(6708)) = CByte(ConstantPool.GetValue(6712))
-        table(ConstantPool.GetValue(6716), ConstantPool.GetValue(6720)) = CByte(ConstantPool.GetValue(6724))
-        table(ConstantPool.GetValue(6728), ConstantPool.GetValue(6732)) = CByte(ConstantPool.GetValue(6736))
-        table(ConstantPool.GetValue(6740), ConstantPool.GetValue(6744)) = CByte(ConstantPool.GetValue(6748))
-        table(ConstantPool.GetValue(6752), ConstantPool.GetValue(6756)) = CByte(ConstantPool.GetValue(6760))
-        table(ConstantPool.GetValue(6764), ConstantPool.GetValue(6768)) = CByte(ConstantPool.GetValue(6772))
-        table(ConstantPool.GetValue(6776), ConstantPool.GetValue(6780)) = CByte(ConstantPool.GetValue(6784))
-        table(ConstantPool.GetValue(6788), ConstantPool.GetValue(6792)) = CByte(ConstantPool.GetValue(6796))
-        table(ConstantPool.GetValue(6800), ConstantPool.GetValue(6804)) = CByte(ConstantPool.GetValue(6808))
-        table(ConstantPool.GetValue(6812), ConstantPool.GetValue(6816)) = CByte(ConstantPool.GetValue(6820))
-        table(ConstantPool.GetValue(6824), ConstantPool.GetValue(6828)) = CByte(ConstantPool.GetValue(6832))
-        table(ConstantPool.GetValue(6836), ConstantPool.GetValue(6840)) = CByte(ConstantPool.GetValue(6844))
-        table(ConstantPool.GetValue(6848), ConstantPool.GetValue(6852)) = CByte(ConstantPool.GetValue(6856))
-        table(ConstantPool.GetValue(6860), ConstantPool.GetValue(6864)) = CByte(ConstantPool.GetValue(6868))
-        table(ConstantPool.GetValue(6872), ConstantPool.GetValue(6876)) = CByte(ConstantPool.GetValue(6880))
-        table(ConstantPool.GetValue(6884), ConstantPool.GetValue(6888)) = CByte(ConstantPool.GetValue(6892))
-        table(ConstantPool.GetValue(6896), ConstantPool.GetValue(6900)) = CByte(ConstantPool.GetValue(6904))
-        table(ConstantPool.GetValue(6908), ConstantPool.GetValue(6912)) = CByte(ConstantPool.GetValue(6916))
-        table(ConstantPool.GetValue(6920), ConstantPool.GetValue(6924)) = CByte(ConstantPool.GetValue(6928))
-        table(ConstantPool.GetValue(6932), ConstantPool.GetValue(6936)) = CByte(ConstantPool.GetValue(6940))
-        table(ConstantPool.GetValue(6944), ConstantPool.GetValue(6948)) = CByte(ConstantPool.GetValue(6952))
-        table(ConstantPool.GetValue(6956), ConstantPool.GetValue(6960)) = CByte(ConstantPool.GetValue(6964))
-        table(ConstantPool.GetValue(6968), ConstantPool.GetValue(6972)) = CByte(ConstantPool.GetValue(6976))
-        table(ConstantPool.GetValue(6980), ConstantPool.GetValue(6984)) = CByte(ConstantPool.GetValue(6988))
-        table(ConstantPool.GetValue(6992), ConstantPool.GetValue(6996)) = CByte(ConstantPool.GetValue(7000))
-        table(ConstantPool.GetValue(7004), ConstantPool.GetValue(7008)) = CByte(ConstantPool.GetValue(7012))
-        table(ConstantPool.GetValue(7016), ConstantPool.GetValue(7020)) = CByte(ConstantPool.GetValue(7024))
-        table(ConstantPool.GetValue(7028), ConstantPool.GetValue(7032)) = CByte(ConstantPool.GetValue(7036))
-        table(ConstantPool.GetValue(7040), ConstantPool.GetValue(7044)) = CByte(ConstantPool.GetValue(7048))
-        table(ConstantPool.GetValue(7052), ConstantPool.GetValue(7056)) = CByte(ConstantPool.GetValue(7060))
-        table(ConstantPool.GetValue(7064), ConstantPool.GetValue(7068)) = CByte(ConstantPool.GetValue(7072))
-        table(ConstantPool.GetValue(7076), ConstantPool.GetValue(7080)) = CByte(ConstantPool.GetValue(7084))
-        table(ConstantPool.GetValue(7088), ConstantPool.GetValue(7092)) = CByte(ConstantPool.GetValue(7096))
-        table(ConstantPool.GetValue(7100), ConstantPool.GetValue(7104)) = CByte(ConstantPool.GetValue(7108))
-        table(ConstantPool.GetValue(7112), ConstantPool.GetValue(7116)) = CByte(ConstantPool.GetValue(7120))
-        table(ConstantPool.GetValue(7124), ConstantPool.GetValue(7128)) = CByte(ConstantPool.GetValue(7132))
-        table(ConstantPool.GetValue(7136), ConstantPool.GetValue(7140)) = CByte(ConstantPool.GetValue(7144))
-        table(ConstantPool.GetValue(7148), ConstantPool.GetValue(7152)) = CByte(ConstantPool.GetValue(7156))
-        table(ConstantPool.GetValue(7160), ConstantPool.GetValue(7164)) = CByte(ConstantPool.GetValue(7168))
-        table(ConstantPool.GetValue(7172), ConstantPool.GetValue(7176)) = CByte(ConstantPool.GetValue(7180))
-        table(ConstantPool.GetValue(7184), ConstantPool.GetValue(7188)) = CByte(ConstantPool.GetValue(7192))
-        table(ConstantPool.GetValue(7196), ConstantPool.GetValue(7200)) = CByte(ConstantPool.GetValue(7204))
-        table(ConstantPool.GetValue(7208), ConstantPool.GetValue(7212)) = CByte(ConstantPool.GetValue(7216))
-        table(ConstantPool.GetValue(7220), ConstantPool.GetValue(7224)) = CByte(ConstantPool.GetValue(7228))
-        table(ConstantPool.GetValue(7232), ConstantPool.GetValue(7236)) = CByte(ConstantPool.GetValue(7240))
-        table(ConstantPool.GetValue(7244), ConstantPool.GetValue(7248)) = CByte(ConstantPool.GetValue(7252))
-        table(ConstantPool.GetValue(7256), ConstantPool.GetValue(7260)) = CByte(ConstantPool.GetValue(7264))
-        table(ConstantPool.GetValue(7268), ConstantPool.GetValue(7272)) = CByte(ConstantPool.GetValue(7276))
-        table(ConstantPool.GetValue(7280), ConstantPool.GetValue(7284)) = CByte(ConstantPool.GetValue(7288))
-        table(ConstantPool.GetValue(7292), ConstantPool.GetValue(7296)) = CByte(ConstantPool.GetValue(7300))
-        table(ConstantPool.GetValue(7304), ConstantPool.GetValue(7308)) = CByte(ConstantPool.GetValue(7312))
-        table(ConstantPool.GetValue(7316), ConstantPool.GetValue(7320)) = CByte(ConstantPool.GetValue(7324))
-        table(ConstantPool.GetValue(7328), ConstantPool.GetValue(7332)) = CByte(ConstantPool.GetValue(7336))
-        table(ConstantPool.GetValue(7340), ConstantPool.GetValue(7344)) = CByte(ConstantPool.GetValue(7348))
-        table(ConstantPool.GetValue(7352), ConstantPool.GetValue(7356)) = CByte(ConstantPool.GetValue(7360))
-        table(ConstantPool.GetValue(7364), ConstantPool.GetValue(7368)) = CByte(ConstantPool.GetValue(7372))
-        table(ConstantPool.GetValue(7376), ConstantPool.GetValue(7380)) = CByte(ConstantPool.GetValue(7384))
-        table(ConstantPool.GetValue(7388), ConstantPool.GetValue(7392)) = CByte(ConstantPool.GetValue(7396))
-        table(ConstantPool.GetValue(7400), ConstantPool.GetValue(7404)) = CByte(ConstantPool.GetValue(7408))
-        table(ConstantPool.GetValue(7412), ConstantPool.GetValue(7416)) = CByte(ConstantPool.GetValue(7420))
-        table(ConstantPool.GetValue(7424), ConstantPool.GetValue(7428)) = CByte(ConstantPool.GetValue(7432))
-        table(ConstantPool.GetValue(7436), ConstantPool.GetValue(7440)) = CByte(ConstantPool.GetValue(7444))
-        table(ConstantPool.GetValue(7448), ConstantPool.GetValue(7452)) = CByte(ConstantPool.GetValue(7456))
-        table(ConstantPool.GetValue(7460), ConstantPool.GetValue(7464)) = CByte(ConstantPool.GetValue(7468))
-        table(ConstantPool.GetValue(7472), ConstantPool.GetValue(7476)) = CByte(ConstantPool.GetValue(7480))
-        table(ConstantPool.GetValue(7484), ConstantPool.GetValue(7488)) = CByte(ConstantPool.GetValue(7492))
-        table(ConstantPool.GetValue(7496), ConstantPool.GetValue(7500)) = CByte(ConstantPool.GetValue(7504))
-        table(ConstantPool.GetValue(7508), ConstantPool.GetValue(7512)) = CByte(ConstantPool.GetValue(7516))
-        table(ConstantPool.GetValue(7520), ConstantPool.GetValue(7524)) = CByte(ConstantPool.GetValue(7528))
-        table(ConstantPool.GetValue(7532), ConstantPool.GetValue(7536)) = CByte(ConstantPool.GetValue(7540))
-        table(ConstantPool.GetValue(7544), ConstantPool.GetValue(7548)) = CByte(ConstantPool.GetValue(7552))
-        table(ConstantPool.GetValue(7556), ConstantPool.GetValue(7560)) = CByte(ConstantPool.GetValue(7564))
-        table(ConstantPool.GetValue(7568), ConstantPool.GetValue(7572)) = CByte(ConstantPool.GetValue(7576))
-        table(ConstantPool.GetValue(7580), ConstantPool.GetValue(7584)) = CByte(ConstantPool.GetValue(7588))
-        table(ConstantPool.GetValue(7592), ConstantPool.GetValue(7596)) = CByte(ConstantPool.GetValue(7600))
-        table(ConstantPool.GetValue(7604), ConstantPool.GetValue(7608)) = CByte(ConstantPool.GetValue(7612))
-        table(ConstantPool.GetValue(7616), ConstantPool.GetValue(7620)) = CByte(ConstantPool.GetValue(7624))
-        table(ConstantPool.GetValue(7628), ConstantPool.GetValue(7632)) = CByte(ConstantPool.GetValue(7636))
-        table(ConstantPool.GetValue(7640), ConstantPool.GetValue(7644)) = CByte(ConstantPool.GetValue(7648))
-        table(ConstantPool.GetValue(7652), ConstantPool.GetValue(7656)) = CByte(ConstantPool.GetValue(7660))
-        table(ConstantPool.GetValue(7664), ConstantPool.GetValue(7668)) = CByte(ConstantPool.GetValue(7672))
-        table(ConstantPool.GetValue(7676), ConstantPool.GetValue(7680)) = CByte(ConstantPool.GetValue(7684))
-        table(ConstantPool.GetValue(7688), ConstantPool.GetValue(7692)) = CByte(ConstantPool.GetValue(7696))
-        table(ConstantPool.GetValue(7700), ConstantPool.GetValue(7704)) = CByte(ConstantPool.GetValue(7708))
-        table(ConstantPool.GetValue(7712), ConstantPool.GetValue(7716)) = CByte(ConstantPool.GetValue(7720))
-        table(ConstantPool.GetValue(7724), ConstantPool.GetValue(7728)) = CByte(ConstantPool.GetValue(7732))
-        ' This is the 256th write, the last three keys ending at 7744. 256 writes fill all 256
-        ' cells of a 16-by-16 table only if no two lines share a row and column. A shared position
-        ' keeps the later value and leaves some other cell at 0.
-        table(ConstantPool.GetValue(7736), ConstantPool.GetValue(7740)) = CByte(ConstantPool.GetValue(7744))
-        ' The table is assigned only after every write has succeeded, so a failure partway through
-        ' leaves the previous _multiplyTable in place. Callers never see a half-filled table. Running
-        ' this method again stores a new array rather than rewriting the old one, so code still
-        ' holding the earlier array keeps its contents.
-        Me._multiplyTable = table
+    Public Sub New(ByVal keySize As KeySize, ByVal keyBytes As Byte())
+        _wordCount = 4
+        _keyLength = 4 + 2 * CInt(keySize)
+        _roundCount = _keyLength + 6
+        _keyBytes = CType(keyBytes.Clone(), Byte())
+        InitializeLookupTable()
+
+        ' Where the S-box maps x to v, the inverse S-box maps v back to x.
+        ReDim _inverseTable(15, 15)
+        For x As Integer = 0 To 255
+            Dim v As Byte = _multiplyTable(x >> 4, x And &HF)
+            _inverseTable(v >> 4, v And &HF) = CByte(x)
+        Next
+
+        ' Row n of the round constants holds x^(n-1) in GF(2^8) in its first byte.
+        ReDim _roundKeys(10, 3)
+        _roundKeys(1, 0) = 1
+        For n As Integer = 2 To 10
+            _roundKeys(n, 0) = XTime(_roundKeys(n - 1, 0))
+        Next
+        ExpandKey()
     End Sub
+
+    ''' <summary>
+    ''' Overwrites the key bytes and the expanded key with zeros.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Array.Clear(_keyBytes)
+        Array.Clear(_expandedKey)
+    End Sub
+
+    ''' <summary>
+    ''' Encrypts one 16-byte block (FIPS-197 Cipher) into a new 16-byte array.
+    ''' </summary>
+    Public Function Encrypt(ByVal input As Byte()) As Byte()
+        LoadState(input)
+        AddRoundKey(0)
+        For round As Integer = 1 To _roundCount - 1
+            SubstituteState(_multiplyTable)
+            ShiftRows(1)
+            ForwardMixColumns()
+            AddRoundKey(round)
+        Next
+        SubstituteState(_multiplyTable)
+        ShiftRows(1)
+        AddRoundKey(_roundCount)
+        Return ReadState()
+    End Function
+
+    ''' <summary>
+    ''' Decrypts one 16-byte block (FIPS-197 InvCipher) into a new 16-byte array.
+    ''' </summary>
+    Public Function Decrypt(ByVal input As Byte()) As Byte()
+        LoadState(input)
+        AddRoundKey(_roundCount)
+        For round As Integer = _roundCount - 1 To 1 Step -1
+            ShiftRows(3)
+            SubstituteState(_inverseTable)
+            AddRoundKey(round)
+            MixColumns()
+        Next
+        ShiftRows(3)
+        SubstituteState(_inverseTable)
+        AddRoundKey(0)
+        Return ReadState()
+    End Function
+
+    ''' <summary>
+    ''' Fills the state column by column: byte r + 4c of the block is row r, column c.
+    ''' </summary>
+    Private Sub LoadState(ByVal input As Byte())
+        ReDim _state(3, 3)
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                _state(r, c) = input(r + 4 * c)
+            Next
+        Next
+    End Sub
+
+    Private Function ReadState() As Byte()
+        Dim output(15) As Byte
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                output(r + 4 * c) = _state(r, c)
+            Next
+        Next
+        Return output
+    End Function
+
+    Private Sub AddRoundKey(ByVal round As Integer)
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                _state(r, c) = _state(r, c) Xor _expandedKey(round * _wordCount + c, r)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Looks every state byte up in table, the high nibble picking the row and the low nibble the
+    ''' column, as SubstituteWord does.
+    ''' </summary>
+    Private Sub SubstituteState(ByVal table As Byte(,))
+        For c As Integer = 0 To 3
+            For r As Integer = 0 To 3
+                _state(r, c) = table(_state(r, c) >> 4, _state(r, c) And &HF)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Moves row r of the state r * places columns left: places 1 is ShiftRows, and places 3, one
+    ''' column right, is its inverse.
+    ''' </summary>
+    Private Sub ShiftRows(ByVal places As Integer)
+        Dim temp As Byte(,) = CType(_state.Clone(), Byte(,))
+        For r As Integer = 1 To 3
+            For c As Integer = 0 To 3
+                _state(r, c) = temp(r, (c + r * places) Mod 4)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The forward AES column mix: the coefficients 2, 3, 1 and 1, rotated one place per row.
+    ''' </summary>
+    Private Sub ForwardMixColumns()
+        Dim temp As Byte(,) = CType(_state.Clone(), Byte(,))
+        For j As Integer = 0 To 3
+            _state(0, j) = CType(XTime(temp(0, j)) Xor MultiplyByThree(temp(1, j)) Xor Identity(temp(2, j)) Xor Identity(temp(3, j)), Byte)
+            _state(1, j) = CType(Identity(temp(0, j)) Xor XTime(temp(1, j)) Xor MultiplyByThree(temp(2, j)) Xor Identity(temp(3, j)), Byte)
+            _state(2, j) = CType(Identity(temp(0, j)) Xor Identity(temp(1, j)) Xor XTime(temp(2, j)) Xor MultiplyByThree(temp(3, j)), Byte)
+            _state(3, j) = CType(MultiplyByThree(temp(0, j)) Xor Identity(temp(1, j)) Xor Identity(temp(2, j)) Xor XTime(temp(3, j)), Byte)
+        Next
+    End Sub
+
+    Private Sub MixColumns()
+        Dim temp(3, 3) As Byte
+
+        ' Every output byte of a column reads all four original bytes, so the state is copied
+        ' first. Updating in place would feed changed values into later rows.
+        For i As Integer = 0 To 3
+            For j As Integer = 0 To 3
+                temp(i, j) = _state(i, j)
+            Next
+        Next
+
+        ' The coefficients 14, 11, 13 and 9, rotated one place per row, are the inverse AES column
+        ' mix over GF(2^8).
+        For j As Integer = 0 To 3
+            _state(0, j) = CType(MultiplyByFourteen(temp(0, j)) Xor MultiplyByEleven(temp(1, j)) Xor MultiplyByThirteen(temp(2, j)) Xor MultiplyByNine(temp(3, j)), Byte)
+            _state(1, j) = CType(MultiplyByNine(temp(0, j)) Xor MultiplyByFourteen(temp(1, j)) Xor MultiplyByEleven(temp(2, j)) Xor MultiplyByThirteen(temp(3, j)), Byte)
+            _state(2, j) = CType(MultiplyByThirteen(temp(0, j)) Xor MultiplyByNine(temp(1, j)) Xor MultiplyByFourteen(temp(2, j)) Xor MultiplyByEleven(temp(3, j)), Byte)
+            _state(3, j) = CType(MultiplyByEleven(temp(0, j)) Xor MultiplyByThirteen(temp(1, j)) Xor MultiplyByNine(temp(2, j)) Xor MultiplyByFourteen(temp(3, j)), Byte)
+        Next
+    End Sub
+
+    Private Shared Function Identity(ByVal value As Byte) As Byte
+        Return CType(value, Byte)
+    End Function
+
+    ''' <summary>
+    ''' Doubles in GF(2^8); a carry out of the top bit is reduced with &amp;H1B. Example: &amp;H57
+    ''' gives &amp;HAE, and &amp;HAE gives &amp;H47.
+    ''' </summary>
+    Private Shared Function XTime(ByVal value As Byte) As Byte
+        'RIGHT "SHIFT" ES EQUIVALENTE A DIVIDIR POR 2
+        'LEFT SHIFT ES MULTIPLICAR POR 2
+        If value < &H80 Then
+            Return CType(value << 1, Byte)
+        Else
+            Return CType(((value << 1) Xor &H1B), Byte)
+        End If
+
+    End Function
+
+    Private Shared Function MultiplyByThree(ByVal value As Byte) As Byte
+        Return CType(XTime(value) Xor value, Byte)
+    End Function
+
+    ''' <summary>
+    ''' Nine is 8x Xor x; eleven, thirteen and fourteen below add 2x and 4x the same way.
+    ''' </summary>
+    Private Shared Function MultiplyByNine(ByVal value As Byte) As Byte
+        Return CType(XTime(XTime(XTime(value))) Xor value, Byte)
+    End Function
+
+    Private Shared Function MultiplyByEleven(ByVal value As Byte) As Byte
+        Return CType(XTime(XTime(XTime(value))) Xor XTime(value) Xor value, Byte)
+    End Function
+
+    Private Shared Function MultiplyByThirteen(ByVal value As Byte) As Byte
+        Return CType(XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor value, Byte)
+    End Function
+
+    Private Shared Function MultiplyByFourteen(ByVal value As Byte) As Byte
+        Return CType((XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor XTime(value)), Byte)
+    End Function
+
+    Private Sub ExpandKey()
+        ReDim _expandedKey(CType(_wordCount * (_roundCount + 1) - 1, Integer), CType(3, Integer))
+
+        ' _keyBytes must hold at least 4 * _keyLength bytes, since each word takes four
+        ' consecutive bytes.
+        For i As Integer = 0 To CType((_keyLength - 1), Integer)
+            _expandedKey(i, 0) = Me._keyBytes(4 * i)
+            _expandedKey(i, 1) = Me._keyBytes(4 * i + 1)
+            _expandedKey(i, 2) = Me._keyBytes(4 * i + 2)
+            _expandedKey(i, 3) = Me._keyBytes(4 * i + 3)
+        Next
+
+
+        Dim temp(3) As Byte
+        ' Each new word is the word _keyLength places back, Xor temp.
+        For i As Integer = _keyLength To CType(_wordCount * (_roundCount + 1) - 1, Integer)
+            temp(0) = _expandedKey(i - 1, 0)
+            temp(1) = _expandedKey(i - 1, 1)
+            temp(2) = _expandedKey(i - 1, 2)
+            temp(3) = _expandedKey(i - 1, 3)
+
+            If (i Mod _keyLength = 0) Then
+                temp = Me.SubstituteWord(Me.CopyWord(temp))
+                ' i is a multiple of _keyLength here, so the division is exact before the
+                ' conversion.
+                temp(0) = CType(temp(0) Xor _roundKeys(CType(i / _keyLength, Integer), 0), Byte)
+                temp(1) = CType(temp(1) Xor _roundKeys(CType(i / _keyLength, Integer), 1), Byte)
+                temp(2) = CType(temp(2) Xor _roundKeys(CType(i / _keyLength, Integer), 2), Byte)
+                temp(3) = CType(temp(3) Xor _roundKeys(CType(i / _keyLength, Integer), 3), Byte)
+
+            ElseIf _keyLength > 6 AndAlso i Mod _keyLength = 4 Then
+                temp = Me.SubstituteWord(temp)
+            End If
+
+            _expandedKey(i, 0) = CType(_expandedKey(i - _keyLength, 0) Xor temp(0), Byte)
+            _expandedKey(i, 1) = CType(_expandedKey(i - _keyLength, 1) Xor temp(1), Byte)
+            _expandedKey(i, 2) = CType(_expandedKey(i - _keyLength, 2) Xor temp(2), Byte)
+            _expandedKey(i, 3) = CType(_expandedKey(i - _keyLength, 3) Xor temp(3), Byte)
+        Next
+    End Sub
+
+    Private Function SubstituteWord(ByVal word As Byte()) As Byte()
+        Dim returnstate(CType(3, Integer)) As Byte
+        ' The high nibble picks the row and the low nibble the column, so _multiplyTable needs at
+        ' least 16 by 16 entries.
+        returnstate(0) = _multiplyTable(word(0) >> 4, word(0) And &HF)
+        returnstate(1) = _multiplyTable(word(1) >> 4, word(1) And &HF)
+        returnstate(2) = _multiplyTable(word(2) >> 4, word(2) And &HF)
+        returnstate(3) = _multiplyTable(word(3) >> 4, word(3) And &HF)
+        Return returnstate
+    End Function
+
+
+    ''' <summary>
+    ''' Returns the word rotated one byte left ([a0, a1, a2, a3] becomes [a1, a2, a3, a0]) in a new
+    ''' array, so the caller's word is left unchanged.
+    ''' </summary>
+    Private Function CopyWord(ByVal word As Byte()) As Byte()
+        Dim returnstate(CType(3, Integer)) As Byte
+        returnstate(0) = CType(word(1), Byte)
+        returnstate(1) = CType(word(2), Byte)
+        returnstate(2) = CType(word(3), Byte)
+        returnstate(3) = CType(word(0), Byte)
+        Return returnstate
+    End Function
+
 
 End Class
