@@ -5,12 +5,12 @@ Partial Public Class AesCipher
 
 
     ''' <summary>
-    ''' Builds a two-dimensional Byte table and stores it in _multiplyTable. Nothing here is computed:
+    ''' Builds a two-dimensional Byte table and stores it in _sBox. Nothing here is computed:
     ''' every dimension, row, column and cell value is a ConstantPool lookup, and all keys fall
     ''' between 4668 and 7744. To change the table's size or contents, change those pool entries
     ''' rather than the code. A pool value outside 0 to 255 makes CByte throw OverflowException, and
     ''' a row or column outside the bounds throws IndexOutOfRangeException. Either one ends the
-    ''' method before _multiplyTable is assigned.
+    ''' method before _sBox is assigned.
     ''' </summary>
     Private Sub InitializeLookupTable()
         ' VB array bounds are upper indices, not lengths, so each dimension is the pool value
@@ -286,10 +286,10 @@ Partial Public Class AesCipher
         ' keeps the later value and leaves some other cell at 0.
         table(ConstantPool.GetValue(7736), ConstantPool.GetValue(7740)) = CByte(ConstantPool.GetValue(7744))
         ' The table is assigned only after every write has succeeded, so a failure partway through
-        ' leaves the previous _multiplyTable in place. Callers never see a half-filled table. Running
+        ' leaves the previous _sBox in place. Callers never see a half-filled table. Running
         ' this method again stores a new array rather than rewriting the old one, so code still
         ' holding the earlier array keeps its contents.
-        Me._multiplyTable = table
+        Me._sBox = table
     End Sub
 
 End Class

@@ -14,11 +14,11 @@ Partial Public Class AesCipher
     Private _keyLength As Integer
     Private _roundCount As Integer
     Private _keyBytes() As Byte
-    Private _multiplyTable(,) As Byte
+    Private _sBox(,) As Byte
     Private _expandedKey(,) As Byte
-    Private _roundKeys(,) As Byte
+    Private _roundConstants(,) As Byte
     Private _state(,) As Byte
-    Private _inverseTable(,) As Byte
+    Private _inverseSBox(,) As Byte
 
     ''' <summary>
     ''' Starts a cipher of four-word blocks. A key of 4, 6 or 8 words (Bits128, Bits192, Bits256)
@@ -32,17 +32,17 @@ Partial Public Class AesCipher
         InitializeLookupTable()
 
         ' Where the S-box maps x to v, the inverse S-box maps v back to x.
-        ReDim _inverseTable(15, 15)
+        ReDim _inverseSBox(15, 15)
         For x As Integer = 0 To 255
-            Dim v As Byte = _multiplyTable(x >> 4, x And &HF)
-            _inverseTable(v >> 4, v And &HF) = CByte(x)
+            Dim v As Byte = _sBox(x >> 4, x And &HF)
+            _inverseSBox(v >> 4, v And &HF) = CByte(x)
         Next
 
         ' Row n of the round constants holds x^(n-1) in GF(2^8) in its first byte.
-        ReDim _roundKeys(10, 3)
-        _roundKeys(1, 0) = 1
+        ReDim _roundConstants(10, 3)
+        _roundConstants(1, 0) = 1
         For n As Integer = 2 To 10
-            _roundKeys(n, 0) = XTime(_roundKeys(n - 1, 0))
+            _roundConstants(n, 0) = XTime(_roundConstants(n - 1, 0))
         Next
         ExpandKey()
     End Sub
@@ -62,12 +62,12 @@ Partial Public Class AesCipher
         LoadState(input)
         AddRoundKey(0)
         For round As Integer = 1 To _roundCount - 1
-            SubstituteState(_multiplyTable)
+            SubstituteState(_sBox)
             ShiftRows(1)
-            ForwardMixColumns()
+            MixColumns()
             AddRoundKey(round)
         Next
-        SubstituteState(_multiplyTable)
+        SubstituteState(_sBox)
         ShiftRows(1)
         AddRoundKey(_roundCount)
         Return ReadState()
@@ -81,12 +81,12 @@ Partial Public Class AesCipher
         AddRoundKey(_roundCount)
         For round As Integer = _roundCount - 1 To 1 Step -1
             ShiftRows(3)
-            SubstituteState(_inverseTable)
+            SubstituteState(_inverseSBox)
             AddRoundKey(round)
-            MixColumns()
+            InverseMixColumns()
         Next
         ShiftRows(3)
-        SubstituteState(_inverseTable)
+        SubstituteState(_inverseSBox)
         AddRoundKey(0)
         Return ReadState()
     End Function
@@ -149,7 +149,7 @@ Partial Public Class AesCipher
     ''' <summary>
     ''' The forward AES column mix: the coefficients 2, 3, 1 and 1, rotated one place per row.
     ''' </summary>
-    Private Sub ForwardMixColumns()
+    Private Sub MixColumns()
         Dim temp As Byte(,) = CType(_state.Clone(), Byte(,))
         For j As Integer = 0 To 3
             _state(0, j) = CType(XTime(temp(0, j)) Xor MultiplyByThree(temp(1, j)) Xor Identity(temp(2, j)) Xor Identity(temp(3, j)), Byte)
@@ -159,7 +159,7 @@ Partial Public Class AesCipher
         Next
     End Sub
 
-    Private Sub MixColumns()
+    Private Sub InverseMixColumns()
         Dim temp(3, 3) As Byte
 
         ' Every output byte of a column reads all four original bytes, so the state is copied
@@ -244,13 +244,13 @@ Partial Public Class AesCipher
             temp(3) = _expandedKey(i - 1, 3)
 
             If (i Mod _keyLength = 0) Then
-                temp = Me.SubstituteWord(Me.CopyWord(temp))
+                temp = SubstituteWord(RotateWord(temp))
                 ' i is a multiple of _keyLength here, so the division is exact before the
                 ' conversion.
-                temp(0) = CType(temp(0) Xor _roundKeys(CType(i / _keyLength, Integer), 0), Byte)
-                temp(1) = CType(temp(1) Xor _roundKeys(CType(i / _keyLength, Integer), 1), Byte)
-                temp(2) = CType(temp(2) Xor _roundKeys(CType(i / _keyLength, Integer), 2), Byte)
-                temp(3) = CType(temp(3) Xor _roundKeys(CType(i / _keyLength, Integer), 3), Byte)
+                temp(0) = CType(temp(0) Xor _roundConstants(CType(i / _keyLength, Integer), 0), Byte)
+                temp(1) = CType(temp(1) Xor _roundConstants(CType(i / _keyLength, Integer), 1), Byte)
+                temp(2) = CType(temp(2) Xor _roundConstants(CType(i / _keyLength, Integer), 2), Byte)
+                temp(3) = CType(temp(3) Xor _roundConstants(CType(i / _keyLength, Integer), 3), Byte)
 
             ElseIf _keyLength > 6 AndAlso i Mod _keyLength = 4 Then
                 temp = Me.SubstituteWord(temp)
@@ -265,12 +265,12 @@ Partial Public Class AesCipher
 
     Private Function SubstituteWord(ByVal word As Byte()) As Byte()
         Dim returnstate(CType(3, Integer)) As Byte
-        ' The high nibble picks the row and the low nibble the column, so _multiplyTable needs at
+        ' The high nibble picks the row and the low nibble the column, so _sBox needs at
         ' least 16 by 16 entries.
-        returnstate(0) = _multiplyTable(word(0) >> 4, word(0) And &HF)
-        returnstate(1) = _multiplyTable(word(1) >> 4, word(1) And &HF)
-        returnstate(2) = _multiplyTable(word(2) >> 4, word(2) And &HF)
-        returnstate(3) = _multiplyTable(word(3) >> 4, word(3) And &HF)
+        returnstate(0) = _sBox(word(0) >> 4, word(0) And &HF)
+        returnstate(1) = _sBox(word(1) >> 4, word(1) And &HF)
+        returnstate(2) = _sBox(word(2) >> 4, word(2) And &HF)
+        returnstate(3) = _sBox(word(3) >> 4, word(3) And &HF)
         Return returnstate
     End Function
 
@@ -279,7 +279,7 @@ Partial Public Class AesCipher
     ''' Returns the word rotated one byte left ([a0, a1, a2, a3] becomes [a1, a2, a3, a0]) in a new
     ''' array, so the caller's word is left unchanged.
     ''' </summary>
-    Private Function CopyWord(ByVal word As Byte()) As Byte()
+    Private Function RotateWord(ByVal word As Byte()) As Byte()
         Dim returnstate(CType(3, Integer)) As Byte
         returnstate(0) = CType(word(1), Byte)
         returnstate(1) = CType(word(2), Byte)
