@@ -152,10 +152,10 @@ Partial Public Class AesCipher
     Private Sub MixColumns()
         Dim temp As Byte(,) = CType(_state.Clone(), Byte(,))
         For j As Integer = 0 To 3
-            _state(0, j) = CType(XTime(temp(0, j)) Xor MultiplyByThree(temp(1, j)) Xor Identity(temp(2, j)) Xor Identity(temp(3, j)), Byte)
-            _state(1, j) = CType(Identity(temp(0, j)) Xor XTime(temp(1, j)) Xor MultiplyByThree(temp(2, j)) Xor Identity(temp(3, j)), Byte)
-            _state(2, j) = CType(Identity(temp(0, j)) Xor Identity(temp(1, j)) Xor XTime(temp(2, j)) Xor MultiplyByThree(temp(3, j)), Byte)
-            _state(3, j) = CType(MultiplyByThree(temp(0, j)) Xor Identity(temp(1, j)) Xor Identity(temp(2, j)) Xor XTime(temp(3, j)), Byte)
+            _state(0, j) = XTime(temp(0, j)) Xor MultiplyByThree(temp(1, j)) Xor Identity(temp(2, j)) Xor Identity(temp(3, j))
+            _state(1, j) = Identity(temp(0, j)) Xor XTime(temp(1, j)) Xor MultiplyByThree(temp(2, j)) Xor Identity(temp(3, j))
+            _state(2, j) = Identity(temp(0, j)) Xor Identity(temp(1, j)) Xor XTime(temp(2, j)) Xor MultiplyByThree(temp(3, j))
+            _state(3, j) = MultiplyByThree(temp(0, j)) Xor Identity(temp(1, j)) Xor Identity(temp(2, j)) Xor XTime(temp(3, j))
         Next
     End Sub
 
@@ -173,15 +173,15 @@ Partial Public Class AesCipher
         ' The coefficients 14, 11, 13 and 9, rotated one place per row, are the inverse AES column
         ' mix over GF(2^8).
         For j As Integer = 0 To 3
-            _state(0, j) = CType(MultiplyByFourteen(temp(0, j)) Xor MultiplyByEleven(temp(1, j)) Xor MultiplyByThirteen(temp(2, j)) Xor MultiplyByNine(temp(3, j)), Byte)
-            _state(1, j) = CType(MultiplyByNine(temp(0, j)) Xor MultiplyByFourteen(temp(1, j)) Xor MultiplyByEleven(temp(2, j)) Xor MultiplyByThirteen(temp(3, j)), Byte)
-            _state(2, j) = CType(MultiplyByThirteen(temp(0, j)) Xor MultiplyByNine(temp(1, j)) Xor MultiplyByFourteen(temp(2, j)) Xor MultiplyByEleven(temp(3, j)), Byte)
-            _state(3, j) = CType(MultiplyByEleven(temp(0, j)) Xor MultiplyByThirteen(temp(1, j)) Xor MultiplyByNine(temp(2, j)) Xor MultiplyByFourteen(temp(3, j)), Byte)
+            _state(0, j) = MultiplyByFourteen(temp(0, j)) Xor MultiplyByEleven(temp(1, j)) Xor MultiplyByThirteen(temp(2, j)) Xor MultiplyByNine(temp(3, j))
+            _state(1, j) = MultiplyByNine(temp(0, j)) Xor MultiplyByFourteen(temp(1, j)) Xor MultiplyByEleven(temp(2, j)) Xor MultiplyByThirteen(temp(3, j))
+            _state(2, j) = MultiplyByThirteen(temp(0, j)) Xor MultiplyByNine(temp(1, j)) Xor MultiplyByFourteen(temp(2, j)) Xor MultiplyByEleven(temp(3, j))
+            _state(3, j) = MultiplyByEleven(temp(0, j)) Xor MultiplyByThirteen(temp(1, j)) Xor MultiplyByNine(temp(2, j)) Xor MultiplyByFourteen(temp(3, j))
         Next
     End Sub
 
     Private Shared Function Identity(ByVal value As Byte) As Byte
-        Return CType(value, Byte)
+        Return value
     End Function
 
     ''' <summary>
@@ -192,7 +192,7 @@ Partial Public Class AesCipher
         'RIGHT "SHIFT" ES EQUIVALENTE A DIVIDIR POR 2
         'LEFT SHIFT ES MULTIPLICAR POR 2
         If value < &H80 Then
-            Return CType(value << 1, Byte)
+            Return value << 1
         Else
             Return CType(((value << 1) Xor &H1B), Byte)
         End If
@@ -200,34 +200,34 @@ Partial Public Class AesCipher
     End Function
 
     Private Shared Function MultiplyByThree(ByVal value As Byte) As Byte
-        Return CType(XTime(value) Xor value, Byte)
+        Return XTime(value) Xor value
     End Function
 
     ''' <summary>
     ''' Nine is 8x Xor x; eleven, thirteen and fourteen below add 2x and 4x the same way.
     ''' </summary>
     Private Shared Function MultiplyByNine(ByVal value As Byte) As Byte
-        Return CType(XTime(XTime(XTime(value))) Xor value, Byte)
+        Return XTime(XTime(XTime(value))) Xor value
     End Function
 
     Private Shared Function MultiplyByEleven(ByVal value As Byte) As Byte
-        Return CType(XTime(XTime(XTime(value))) Xor XTime(value) Xor value, Byte)
+        Return XTime(XTime(XTime(value))) Xor XTime(value) Xor value
     End Function
 
     Private Shared Function MultiplyByThirteen(ByVal value As Byte) As Byte
-        Return CType(XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor value, Byte)
+        Return XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor value
     End Function
 
     Private Shared Function MultiplyByFourteen(ByVal value As Byte) As Byte
-        Return CType((XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor XTime(value)), Byte)
+        Return XTime(XTime(XTime(value))) Xor XTime(XTime(value)) Xor XTime(value)
     End Function
 
     Private Sub ExpandKey()
-        ReDim _expandedKey(CType(_wordCount * (_roundCount + 1) - 1, Integer), CType(3, Integer))
+        ReDim _expandedKey(_wordCount * (_roundCount + 1) - 1, 3)
 
         ' _keyBytes must hold at least 4 * _keyLength bytes, since each word takes four
         ' consecutive bytes.
-        For i As Integer = 0 To CType((_keyLength - 1), Integer)
+        For i As Integer = 0 To _keyLength - 1
             _expandedKey(i, 0) = Me._keyBytes(4 * i)
             _expandedKey(i, 1) = Me._keyBytes(4 * i + 1)
             _expandedKey(i, 2) = Me._keyBytes(4 * i + 2)
@@ -237,7 +237,7 @@ Partial Public Class AesCipher
 
         Dim temp(3) As Byte
         ' Each new word is the word _keyLength places back, Xor temp.
-        For i As Integer = _keyLength To CType(_wordCount * (_roundCount + 1) - 1, Integer)
+        For i As Integer = _keyLength To _wordCount * (_roundCount + 1) - 1
             temp(0) = _expandedKey(i - 1, 0)
             temp(1) = _expandedKey(i - 1, 1)
             temp(2) = _expandedKey(i - 1, 2)
@@ -245,26 +245,24 @@ Partial Public Class AesCipher
 
             If (i Mod _keyLength = 0) Then
                 temp = SubstituteWord(RotateWord(temp))
-                ' i is a multiple of _keyLength here, so the division is exact before the
-                ' conversion.
-                temp(0) = CType(temp(0) Xor _roundConstants(CType(i / _keyLength, Integer), 0), Byte)
-                temp(1) = CType(temp(1) Xor _roundConstants(CType(i / _keyLength, Integer), 1), Byte)
-                temp(2) = CType(temp(2) Xor _roundConstants(CType(i / _keyLength, Integer), 2), Byte)
-                temp(3) = CType(temp(3) Xor _roundConstants(CType(i / _keyLength, Integer), 3), Byte)
+                temp(0) = temp(0) Xor _roundConstants(i \ _keyLength, 0)
+                temp(1) = temp(1) Xor _roundConstants(i \ _keyLength, 1)
+                temp(2) = temp(2) Xor _roundConstants(i \ _keyLength, 2)
+                temp(3) = temp(3) Xor _roundConstants(i \ _keyLength, 3)
 
             ElseIf _keyLength > 6 AndAlso i Mod _keyLength = 4 Then
                 temp = Me.SubstituteWord(temp)
             End If
 
-            _expandedKey(i, 0) = CType(_expandedKey(i - _keyLength, 0) Xor temp(0), Byte)
-            _expandedKey(i, 1) = CType(_expandedKey(i - _keyLength, 1) Xor temp(1), Byte)
-            _expandedKey(i, 2) = CType(_expandedKey(i - _keyLength, 2) Xor temp(2), Byte)
-            _expandedKey(i, 3) = CType(_expandedKey(i - _keyLength, 3) Xor temp(3), Byte)
+            _expandedKey(i, 0) = _expandedKey(i - _keyLength, 0) Xor temp(0)
+            _expandedKey(i, 1) = _expandedKey(i - _keyLength, 1) Xor temp(1)
+            _expandedKey(i, 2) = _expandedKey(i - _keyLength, 2) Xor temp(2)
+            _expandedKey(i, 3) = _expandedKey(i - _keyLength, 3) Xor temp(3)
         Next
     End Sub
 
     Private Function SubstituteWord(ByVal word As Byte()) As Byte()
-        Dim returnstate(CType(3, Integer)) As Byte
+        Dim returnstate(3) As Byte
         ' The high nibble picks the row and the low nibble the column, so _sBox needs at
         ' least 16 by 16 entries.
         returnstate(0) = _sBox(word(0) >> 4, word(0) And &HF)
@@ -280,11 +278,11 @@ Partial Public Class AesCipher
     ''' array, so the caller's word is left unchanged.
     ''' </summary>
     Private Function RotateWord(ByVal word As Byte()) As Byte()
-        Dim returnstate(CType(3, Integer)) As Byte
-        returnstate(0) = CType(word(1), Byte)
-        returnstate(1) = CType(word(2), Byte)
-        returnstate(2) = CType(word(3), Byte)
-        returnstate(3) = CType(word(0), Byte)
+        Dim returnstate(3) As Byte
+        returnstate(0) = word(1)
+        returnstate(1) = word(2)
+        returnstate(2) = word(3)
+        returnstate(3) = word(0)
         Return returnstate
     End Function
 
