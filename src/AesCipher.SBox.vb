@@ -289,7 +289,7 @@ Partial Public Class AesCipher
         ' leaves the previous _sBox in place. Callers never see a half-filled table. Running
         ' this method again stores a new array rather than rewriting the old one, so code still
         ' holding the earlier array keeps its contents.
-        Me._sBox = table
+        _sBox = table
     End Sub
 
 End Class
